@@ -54,6 +54,7 @@ namespace CryptographyExamplesInVB
                 // This replaces the freshly generated 2048-bit key with the stored one, so every
                 // instance uses the same key.
                 this.CryptoProvider.FromXmlString(XmlDoc.InnerXml);
+                FS.Close();
             }
         }
 
