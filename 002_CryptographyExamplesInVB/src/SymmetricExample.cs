@@ -67,7 +67,7 @@ namespace CryptographyExamplesInVB
                 this.Provider = "";
                 this.User = "";
                 this.Password = "";
-                MessageBox.Show("Invalid encryption key!\\nDetails: " + ex.Message, "Cryptography Example", MessageBoxButtons.OK, MessageBoxIcon.Hand);
+                MessageBox.Show("Invalid encryption key!\nDetails: " + ex.Message, "Cryptography Example", MessageBoxButtons.OK, MessageBoxIcon.Hand);
                 ProjectData.ClearProjectError();
             }
             catch (ArgumentException exception2)
@@ -79,7 +79,7 @@ namespace CryptographyExamplesInVB
                 this.Provider = "";
                 this.User = "";
                 this.Password = "";
-                MessageBox.Show("Invalid encryption key!\\nDetails: " + exception.Message, "Cryptography Example", MessageBoxButtons.OK, MessageBoxIcon.Hand);
+                MessageBox.Show("Invalid encryption key!\nDetails: " + exception.Message, "Cryptography Example", MessageBoxButtons.OK, MessageBoxIcon.Hand);
                 ProjectData.ClearProjectError();
             }
         }
