@@ -98,7 +98,7 @@ Public Class SmtpServer
 
     Public Sub New()
         Server = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-u -m smtpd -n -c DebuggingServer 127.0.0.1:25") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        AddHandler Server.OutputDataReceived, Sub(sender, e) SyncLockAppend(e.Data)
+        AddHandler Server.OutputDataReceived, Sub(sender, e) Append(e.Data)
         Server.BeginOutputReadLine()
         ServiceRun.WaitFor(Function()
                                Try
@@ -111,7 +111,7 @@ Public Class SmtpServer
                            End Function)
     End Sub
 
-    Private Sub SyncLockAppend(line As String)
+    Private Sub Append(line As String)
         SyncLock Output
             Output.AppendLine(line)
         End SyncLock
