@@ -6,10 +6,10 @@ namespace AnonymousBlock
 	{
 
 		/// <summary>
-		/// In PL/SQL a NULL comm makes the whole sum NULL, so employees without commission get a
-		/// NULL bonus row. The block commits itself.
+		/// NVL counts a NULL comm as 0, so employees without commission get the salary part. The
+		/// block commits itself.
 		/// </summary>
-		static string ablock = "DECLARE bonus REAL; BEGIN FOR emp_rec IN (SELECT empno, sal, comm FROM emp) LOOP bonus := (emp_rec.sal * 0.05) + (emp_rec.comm * 0.25); INSERT INTO bonuses VALUES (emp_rec.empno, bonus); END LOOP; COMMIT; END;";
+		static string ablock = "DECLARE bonus REAL; BEGIN FOR emp_rec IN (SELECT empno, sal, comm FROM emp) LOOP bonus := (emp_rec.sal * 0.05) + (NVL(emp_rec.comm, 0) * 0.25); INSERT INTO bonuses VALUES (emp_rec.empno, bonus); END LOOP; COMMIT; END;";
 
 		[STAThread]
 		static void Main(string[] args)

@@ -79,13 +79,10 @@ namespace CryptographyExamplesInVB
             XmlWriter.WriteEndElement();
             XmlWriter.WriteEndDocument();
 
-            FS = new System.IO.FileStream(this.FileName, System.IO.FileMode.Create);
-
             strBackup = MyStringWriter.ToString();
 
             // Each character becomes one byte, so any character above 255 makes Convert.ToByte
-            // throw an OverflowException and nothing is written, though FileName has already been
-            // created empty by then.
+            // throw an OverflowException before FileName is opened, and the file keeps what it held.
             byte[] PlainText = new byte[strBackup.Length - 1 + 1];
             for (int i = 0; i <= strBackup.Length - 1; i++)
                 PlainText[i] = Convert.ToByte(strBackup[i]);
@@ -97,6 +94,7 @@ namespace CryptographyExamplesInVB
             // values must stay short.
             CypherText = this.CryptoProvider.Encrypt(PlainText, false);
 
+            FS = new System.IO.FileStream(this.FileName, System.IO.FileMode.Create);
             FS.Write(CypherText, 0, CypherText.Length);
             FS.Close();
             XmlWriter.Close();
@@ -113,6 +111,7 @@ namespace CryptographyExamplesInVB
             System.IO.FileStream FS = new System.IO.FileStream(this.FileName, System.IO.FileMode.Open);
             byte[] CypherText = new byte[Convert.ToInt32(FS.Length - 1) + 1];
             FS.Read(CypherText, 0, Convert.ToInt32(FS.Length));
+            FS.Close();
 
             byte[] PlainBytes = new byte[CypherText.Length - 1 + 1];
             PlainBytes = this.CryptoProvider.Decrypt(CypherText, false);
@@ -141,7 +140,6 @@ namespace CryptographyExamplesInVB
             this.Password = XmlDoc.SelectSingleNode(strNode + "Password").InnerText;
             this.Provider = XmlDoc.SelectSingleNode(strNode + "Provider").InnerText;
 
-            FS.Close();
             MyStringReader.Close();
             XmlReader.Close();
         }

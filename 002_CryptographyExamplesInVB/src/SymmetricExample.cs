@@ -35,13 +35,14 @@ namespace CryptographyExamplesInVB
         public void Decrypt()
         {
             XmlDocument document;
+            FileStream stream = null;
             if (!File.Exists(this.filename))
             {
                 this.Encrypt();
             }
             try
             {
-                FileStream stream = new FileStream(this.filename, FileMode.Open);
+                stream = new FileStream(this.filename, FileMode.Open);
                 ICryptoTransform transform1 = this.cryptoprovider.CreateDecryptor(this.key, this.iv);
                 CryptoStream stream2 = new CryptoStream(stream, transform1, CryptoStreamMode.Read);
                 XmlTextReader reader = new XmlTextReader(stream2);
@@ -81,6 +82,13 @@ namespace CryptographyExamplesInVB
                 this.Password = "";
                 MessageBox.Show("Invalid encryption key!\nDetails: " + exception.Message, "Cryptography Example", MessageBoxButtons.OK, MessageBoxIcon.Hand);
                 ProjectData.ClearProjectError();
+            }
+            finally
+            {
+                if (stream != null)
+                {
+                    stream.Close();
+                }
             }
         }
 

@@ -20,6 +20,7 @@ namespace DataSetUpdate {
 			OracleCommandBuilder cb=new OracleCommandBuilder(myda);
 			myda.SelectCommand.Connection.Open();
 			myda.Update(Myds,"emp");
+			myda.SelectCommand.Connection.Close();
 
 		}
 	}

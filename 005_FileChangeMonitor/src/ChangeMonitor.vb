@@ -104,7 +104,7 @@ Public Class ChangeMonitor
     Protected Overrides Sub OnStart(ByVal args() As String)
 
         'Save a Settings File Path, for debugging 
-        m_sSettingsPath = Reflection.Assembly.GetEntryAssembly.Location.Replace(".exe", ".xml")
+        m_sSettingsPath = Path.ChangeExtension(Reflection.Assembly.GetEntryAssembly.Location, ".xml")
 
         'Call the start function
         StartService()
@@ -266,7 +266,7 @@ Public Class ChangeMonitor
             .CheckEnabled = True
             .CheckInterval = "20S"
             .AlarmAction = AlarmActionConstants.AlarmEventLog
-            .Path = Reflection.Assembly.GetEntryAssembly.Location.Replace(".exe", ".txt")
+            .Path = Path.ChangeExtension(Reflection.Assembly.GetEntryAssembly.Location, ".txt")
             ' CheckInterval must be set first, because the span comes from it.
             .NextCheck = Now.Add(.CheckIntervalTimeSpan)
             ' Starts from the current write time, so the first check passes only if the file is
@@ -301,8 +301,11 @@ Public Class ChangeMonitor
             ' Setters run during deserialization, so bad intervals become empty. Elements missing
             ' from the file leave zero, False or Nothing, and a missing MonitorIntervalSecs leaves
             ' the timer off.
-            m_MonitorControl = CType(ns.Deserialize(fs), MonitorHeader)
-            fs.Close()
+            Try
+                m_MonitorControl = CType(ns.Deserialize(fs), MonitorHeader)
+            Finally
+                fs.Close()
+            End Try
         Else
             '-- No settings file, just create a series of defaults
             InitSettings()
@@ -503,7 +506,7 @@ Public Class ChangeMonitor
 
         'Don't do anything unless there is an email to send to.
         sTokens = Split(m_MonitorControl.EmailToList, ";")
-        If Not IsNothing(sTokens) Then
+        If m_MonitorControl.EmailToList <> "" Then
             ' One message is reused and only To changes, so each address gets a separate send with
             ' the same body.
             mailMessage = New System.Web.Mail.MailMessage

@@ -34,6 +34,7 @@ namespace InsertWholeClob
 			// The file's byte length is never less than the character count read here, so the text
 			// fits the declared size.
 			mycmd.Parameters[1].Value = mystreamreader.ReadToEnd();
+			mystreamreader.Close();
 			
 			myconn.Open();
 			int rows = mycmd.ExecuteNonQuery();

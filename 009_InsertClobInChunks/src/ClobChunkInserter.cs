@@ -67,6 +67,7 @@ namespace InsertClobInChunks
 					clob1.Write(T1, 0, numberOfCharRead);    
 				}
 				while (numberOfCharRead == 1000);
+				sr.Close();
 
 				t.Commit();
 			}

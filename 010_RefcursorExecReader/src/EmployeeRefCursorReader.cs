@@ -37,6 +37,7 @@ namespace Refcursor_ExecReader
 					Console.WriteLine(dr[0]);
 			}
 			while(dr.NextResult());
+			conn.Close();
 		}
 	}
 }

@@ -49,6 +49,7 @@ namespace Refcursor_NonQuery
                 Console.WriteLine(dr2.GetName(0) + 
                     " = " + dr2[0]);
             }
+            con.Close();
         }
     }
 }

@@ -53,6 +53,12 @@ public class PartsTests
             reader.Decrypt();
             Assert.Equal(new[] { "db1", "Sales", "report", "pw", "OraOLEDB" }, new[] { reader.Server, reader.Database, reader.User, reader.Password, reader.Provider });
         }
+        // Settings it can't encrypt leave the stored ones in place.
+        Assert.Throws<OverflowException>(() => new AsymmetricExample { Server = "Łódź" }.Encrypt());
+        Assert.ThrowsAny<System.Security.Cryptography.CryptographicException>(() => new AsymmetricExample { Server = new string('x', 200) }.Encrypt());
+        var kept = new AsymmetricExample();
+        kept.Decrypt();
+        Assert.Equal("db1", kept.Server);
     }
 
     [Fact]
@@ -66,13 +72,13 @@ public class PartsTests
     }
 
     [Fact]
-    public void AnonymousBlockWritesABonusPerEmployeeNullWithoutCommission()
+    public void AnonymousBlockWritesABonusPerEmployeeSalaryPartWithoutCommission()
     {
         Sql("DELETE FROM app_user.bonuses");
         Assert.Equal(Lines("Finished inserting rows into bonus table"), Run("AnonymousBlock.BonusRowWriter"));
         Assert.Equal(Sql("SELECT COUNT(*) FROM app_user.emp"), Sql("SELECT COUNT(*) FROM app_user.bonuses"));
         Assert.Equal(1600 * 0.05m + 300 * 0.25m, Sql("SELECT bonus FROM app_user.bonuses WHERE empno = 7499"));
-        Assert.Equal(DBNull.Value, Sql("SELECT bonus FROM app_user.bonuses WHERE empno = 7369"));
+        Assert.Equal(800 * 0.05m, Sql("SELECT bonus FROM app_user.bonuses WHERE empno = 7369"));
     }
 
     [Fact]
