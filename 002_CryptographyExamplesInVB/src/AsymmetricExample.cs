@@ -83,16 +83,14 @@ namespace CryptographyExamplesInVB
 
             // Each character becomes one byte, so any character above 255 makes Convert.ToByte
             // throw an OverflowException before FileName is opened, and the file keeps what it held.
-            byte[] PlainText = new byte[strBackup.Length - 1 + 1];
-            for (int i = 0; i <= strBackup.Length - 1; i++)
+            byte[] PlainText = new byte[strBackup.Length];
+            for (int i = 0; i < strBackup.Length; i++)
                 PlainText[i] = Convert.ToByte(strBackup[i]);
-
-            byte[] CypherText = new byte[PlainText.Length - 1 + 1];
 
             // Without OAEP padding (false), PKCS#1 v1.5 padding with a 2048-bit key caps the plain
             // text at 256 - 11 = 245 bytes. Longer settings XML makes Encrypt throw, so the five
             // values must stay short.
-            CypherText = this.CryptoProvider.Encrypt(PlainText, false);
+            byte[] CypherText = this.CryptoProvider.Encrypt(PlainText, false);
 
             FS = new System.IO.FileStream(this.FileName, System.IO.FileMode.Create);
             FS.Write(CypherText, 0, CypherText.Length);
@@ -109,14 +107,13 @@ namespace CryptographyExamplesInVB
                 this.Encrypt();
 
             System.IO.FileStream FS = new System.IO.FileStream(this.FileName, System.IO.FileMode.Open);
-            byte[] CypherText = new byte[Convert.ToInt32(FS.Length - 1) + 1];
+            byte[] CypherText = new byte[Convert.ToInt32(FS.Length)];
             FS.Read(CypherText, 0, Convert.ToInt32(FS.Length));
             FS.Close();
 
-            byte[] PlainBytes = new byte[CypherText.Length - 1 + 1];
-            PlainBytes = this.CryptoProvider.Decrypt(CypherText, false);
+            byte[] PlainBytes = this.CryptoProvider.Decrypt(CypherText, false);
 
-            char[] PlainChars = new char[PlainBytes.Length - 1 + 1];
+            char[] PlainChars = new char[PlainBytes.Length];
             // Each byte widens back to one char, which reverses the one-byte-per-character step in
             // Encrypt.
             PlainBytes.CopyTo(PlainChars, 0);
