@@ -43,38 +43,36 @@ namespace CryptographyExamplesInVB
             try
             {
                 stream = new FileStream(this.filename, FileMode.Open);
-                ICryptoTransform transform1 = this.cryptoprovider.CreateDecryptor(this.key, this.iv);
-                CryptoStream stream2 = new CryptoStream(stream, transform1, CryptoStreamMode.Read);
-                XmlTextReader reader = new XmlTextReader(stream2);
+                ICryptoTransform decryptor = this.cryptoprovider.CreateDecryptor(this.key, this.iv);
+                CryptoStream cryptoStream = new CryptoStream(stream, decryptor, CryptoStreamMode.Read);
+                XmlTextReader reader = new XmlTextReader(cryptoStream);
                 reader.DtdProcessing = DtdProcessing.Prohibit;
                 document = new XmlDocument();
-                string name = "/Configuration/Data/";
+                string nodePath = "/Configuration/Data/";
                 document.Load(reader);
                 reader.Close();
-                stream2.Close();
+                cryptoStream.Close();
                 stream.Close();
-                this.Server = document.SelectSingleNode(name + "Server").InnerText;
-                this.Database = document.SelectSingleNode(name + "Database").InnerText;
-                this.User = document.SelectSingleNode(name + "User").InnerText;
-                this.Password = document.SelectSingleNode(name + "Password").InnerText;
-                this.Provider = document.SelectSingleNode(name + "Provider").InnerText;
+                this.Server = document.SelectSingleNode(nodePath + "Server").InnerText;
+                this.Database = document.SelectSingleNode(nodePath + "Database").InnerText;
+                this.User = document.SelectSingleNode(nodePath + "User").InnerText;
+                this.Password = document.SelectSingleNode(nodePath + "Password").InnerText;
+                this.Provider = document.SelectSingleNode(nodePath + "Provider").InnerText;
             }
             catch (CryptographicException exception)
             {
                 ProjectData.SetProjectError(exception);
-                CryptographicException ex = exception;
                 this.Server = "";
                 this.Database = "";
                 this.Provider = "";
                 this.User = "";
                 this.Password = "";
-                MessageBox.Show("Invalid encryption key!\nDetails: " + ex.Message, "Cryptography Example", MessageBoxButtons.OK, MessageBoxIcon.Hand);
+                MessageBox.Show("Invalid encryption key!\nDetails: " + exception.Message, "Cryptography Example", MessageBoxButtons.OK, MessageBoxIcon.Hand);
                 ProjectData.ClearProjectError();
             }
-            catch (ArgumentException exception2)
+            catch (ArgumentException exception)
             {
-                ProjectData.SetProjectError(exception2);
-                ArgumentException exception = exception2;
+                ProjectData.SetProjectError(exception);
                 this.Server = "";
                 this.Database = "";
                 this.Provider = "";
@@ -95,9 +93,9 @@ namespace CryptographyExamplesInVB
         public void Encrypt()
         {
             FileStream stream = new FileStream(this.filename, FileMode.Create);
-            ICryptoTransform transform1 = this.cryptoprovider.CreateEncryptor(this.key, this.iv);
-            CryptoStream stream2 = new CryptoStream(stream, transform1, CryptoStreamMode.Write);
-            XmlTextWriter writer = new XmlTextWriter(stream2, Encoding.UTF8);
+            ICryptoTransform encryptor = this.cryptoprovider.CreateEncryptor(this.key, this.iv);
+            CryptoStream cryptoStream = new CryptoStream(stream, encryptor, CryptoStreamMode.Write);
+            XmlTextWriter writer = new XmlTextWriter(cryptoStream, Encoding.UTF8);
             writer.WriteStartDocument();
             writer.WriteStartElement("Configuration");
             writer.WriteStartElement("Data");
@@ -110,7 +108,7 @@ namespace CryptographyExamplesInVB
             writer.WriteEndElement();
             writer.WriteEndDocument();
             writer.Close();
-            stream2.Close();
+            cryptoStream.Close();
             stream.Close();
         }
     }
