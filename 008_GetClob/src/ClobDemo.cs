@@ -54,10 +54,10 @@ namespace GetClob
                 // The output parameter was declared as Clob, so its value is read back as an
                 // OracleClob. It must be read while the connection is still open, before the
                 // finally block closes it.
-                OracleClob blob = (OracleClob) command.Parameters[1].Value;   
+                OracleClob clob = (OracleClob) command.Parameters[1].Value;   
                 // For the sample row 'abcde' this prints 5.
-                Console.WriteLine(blob.Length); 
-                Console.WriteLine(blob.Value.ToString()); 
+                Console.WriteLine(clob.Length); 
+                Console.WriteLine(clob.Value.ToString()); 
             } 
             catch (OracleException e) 
             { 

@@ -48,11 +48,11 @@ namespace InsertClobInChunks
 				OracleClob clob1 = (OracleClob)cmd.Parameters[0].Value;
 
 
-				FileStream output = File.OpenRead("c:\\emps.xml");
+				FileStream input = File.OpenRead("c:\\emps.xml");
 
-				StreamReader sr = new StreamReader(output);
+				StreamReader sr = new StreamReader(input);
 
-				char[] T1 = new char[1000];
+				char[] chunk = new char[1000];
 
 				int numberOfCharRead;
 
@@ -61,10 +61,10 @@ namespace InsertClobInChunks
 				do
 				{
 					// read a chunk of the file
-					numberOfCharRead = sr.Read(T1, 0, 1000);
+					numberOfCharRead = sr.Read(chunk, 0, 1000);
                     
 					//write that chunk to the clob
-					clob1.Write(T1, 0, numberOfCharRead);    
+					clob1.Write(chunk, 0, numberOfCharRead);    
 				}
 				while (numberOfCharRead == 1000);
 				sr.Close();
