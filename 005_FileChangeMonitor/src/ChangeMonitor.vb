@@ -297,12 +297,12 @@ Public Class ChangeMonitor
         ' Defaults reach disk only when SaveSettings runs on stop, pause or shutdown.
         If File.Exists(m_sSettingsPath) Then
             Dim fs As New FileStream(m_sSettingsPath, FileMode.Open)
-            Dim ns As New System.Xml.Serialization.XmlSerializer(GetType(MonitorHeader))
+            Dim serializer As New System.Xml.Serialization.XmlSerializer(GetType(MonitorHeader))
             ' Setters run during deserialization, so bad intervals become empty. Elements missing
             ' from the file leave zero, False or Nothing, and a missing MonitorIntervalSecs leaves
             ' the timer off.
             Try
-                m_MonitorControl = CType(ns.Deserialize(fs), MonitorHeader)
+                m_MonitorControl = CType(serializer.Deserialize(fs), MonitorHeader)
             Finally
                 fs.Close()
             End Try
@@ -472,18 +472,15 @@ Public Class ChangeMonitor
     '--------------------------------------------------------------------------
     Private Sub SaveSettings()
         Dim FSWriter As System.IO.FileStream
-        Dim XTW As System.IO.TextWriter
-        Dim ns As System.Xml.Serialization.XmlSerializer
+        Dim serializer As System.Xml.Serialization.XmlSerializer
 
         ' FileMode.Create replaces the whole file, and the XML is rewritten from the objects in
         ' memory.
         FSWriter = New System.IO.FileStream(m_sSettingsPath, System.IO.FileMode.Create)
 
-        XTW = New System.IO.StreamWriter(FSWriter)
+        serializer = New System.Xml.Serialization.XmlSerializer(GetType(MonitorHeader))
 
-        ns = New System.Xml.Serialization.XmlSerializer(GetType(MonitorHeader))
-
-        ns.Serialize(FSWriter, m_MonitorControl)
+        serializer.Serialize(FSWriter, m_MonitorControl)
 
         FSWriter.Close()
 
