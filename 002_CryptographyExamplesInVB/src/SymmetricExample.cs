@@ -52,7 +52,6 @@ namespace CryptographyExamplesInVB
                 document.Load(reader);
                 reader.Close();
                 cryptoStream.Close();
-                stream.Close();
                 this.Server = document.SelectSingleNode(nodePath + "Server").InnerText;
                 this.Database = document.SelectSingleNode(nodePath + "Database").InnerText;
                 this.User = document.SelectSingleNode(nodePath + "User").InnerText;
